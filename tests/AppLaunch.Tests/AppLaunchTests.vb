@@ -35,7 +35,7 @@ Public Class AppLaunchTests
         Finish(Start("/Login"))
 
         Assert.Equal({"AutoImport ran", "http://127.0.0.1:8090/DalvevoEnterpriseSuite/Login"}, Launched())
-        Dim strLog As String = File.ReadAllText(Path.Combine(m_strExes, "AppLaunch.log"))
+        Dim strLog As String = Log()
         Assert.Contains("Starting Apache2.2", strLog)
         Assert.Contains("Apache2.2 started successfully", strLog)
         Assert.Contains("MSSQL$COSSNET8090 started successfully", strLog)
@@ -49,7 +49,7 @@ Public Class AppLaunchTests
 
         Finish(Start())
 
-        Assert.Contains("ERROR: Unable to read DalvevoEnterpriseSuiteConfig.config file", File.ReadAllText(Path.Combine(m_strExes, "AppLaunch.log")))
+        Assert.Contains("ERROR: Unable to read DalvevoEnterpriseSuiteConfig.config file", Log())
         Assert.Equal({"http://127.0.0.1:8082/DalvevoEnterpriseSuite"}, Launched())
     End Sub
 
@@ -62,7 +62,7 @@ Public Class AppLaunchTests
         Answer("Test Title")
         Finish(procApp)
 
-        Dim strLog As String = File.ReadAllText(Path.Combine(m_strExes, "AppLaunch.log"))
+        Dim strLog As String = Log()
         Assert.Contains("NoSuchService failed to start successfully", strLog)
         Assert.DoesNotContain("MSSQL", strLog)
         Assert.Empty(Launched())
@@ -109,7 +109,7 @@ Public Class AppLaunchTests
         Assert.False(procFirst.HasExited)
         Answer("Test Title")
         Finish(procFirst)
-        Dim strLog As String = File.ReadAllText(Path.Combine(m_strExes, "AppLaunch.log"))
+        Dim strLog As String = Log()
         Assert.Equal(1, strLog.Split({"failed to start"}, StringSplitOptions.None).Length - 1)
     End Sub
 
@@ -124,11 +124,11 @@ Public Class AppLaunchTests
         Answer("Test Updates")
         Finish(procApp)
 
-        Assert.Contains("LAN connection", File.ReadAllText(Path.Combine(m_strExes, "AppLaunch.log")))
+        Assert.Contains("LAN connection", Log())
         Assert.Equal("new notes", File.ReadAllText(Path.Combine(m_strExes, "notes.txt")))
         Assert.Equal("0", File.ReadAllText(Path.Combine(m_strExes, "updates_avail.txt")))
         ' The check ran today, so a second start asks nothing and opens the client.
-        Launched()
+        WaitForNoAppLaunch()
         Finish(Start())
         Assert.Equal(2, Launched().Count(Function(strLine) strLine.StartsWith("http")))
     End Sub
@@ -164,7 +164,7 @@ Public Class AppLaunchTests
         ' Windows Forms under Mono needs loopback, which a new network namespace has down.
         Finish(Launch("unshare", "-n sh -c ""ip link set lo up && exec ./AppLaunch AppLaunch.exe"" "))
 
-        Assert.Contains("Not connected", File.ReadAllText(Path.Combine(m_strExes, "AppLaunch.log")))
+        Assert.Contains("Not connected", Log())
         Assert.False(File.Exists(Path.Combine(m_strExes, "updates_avail.txt")))
         Assert.Equal("http://127.0.0.1:8090/DalvevoEnterpriseSuite", Launched().Last())
     End Sub
@@ -229,6 +229,10 @@ Public Class AppLaunchTests
         xmlDoc.SelectSingleNode(strXPath).InnerText = strValue
         xmlDoc.Save(strFile)
     End Sub
+
+    Private Function Log() As String
+        Return File.ReadAllText(Path.Combine(m_strExes, "AppLaunch.log"))
+    End Function
 
     ''' <summary>
     ''' What the browser and import stand-ins recorded, in order, once they have ended.
