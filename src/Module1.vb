@@ -9,8 +9,8 @@ Module Module1
     Private Declare Function SetForegroundWindow Lib "user32.dll" (ByVal hWnd As IntPtr) As Boolean
 
     ' Used to check that the computer is connected to the internet.
-    Private Declare Function InternetGetConnectedState Lib "wininet.dll" (ByRef dwFlags As Long, ByVal dwReserved As Long) As Long
-    Private Declare Function InternetCheckConnection Lib "wininet.dll" Alias "InternetCheckConnectionA" (ByVal lpszUrl As String, ByVal dwFlags As Long, ByVal dwReserved As Long) As Boolean
+    Private Declare Function InternetGetConnectedState Lib "wininet.dll" (ByRef dwFlags As Integer, ByVal dwReserved As Integer) As Boolean
+    Private Declare Function InternetCheckConnection Lib "wininet.dll" Alias "InternetCheckConnectionA" (ByVal lpszUrl As String, ByVal dwFlags As Integer, ByVal dwReserved As Integer) As Boolean
 
     Private m_strPortNumber As String = String.Empty
     Private m_strAppPath As String = String.Empty
@@ -87,8 +87,8 @@ Module Module1
         If IntPtr.Size = 8 Then m_strWow6432Node = "Wow6432Node\"
         ' Install settings are kept under a key named after the port number.
         Dim regLang As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("Software\" + m_strWow6432Node + "DALVEVO\Install\" + m_strPortNumber, False)
-        m_strLanguage = CType(regLang.GetValue("LANGUAGE"), String)
-        regLang.Close()
+        m_strLanguage = CType(regLang?.GetValue("LANGUAGE"), String)
+        regLang?.Close()
 
         ' Add the language id as the first item
         m_astrMessages.Add(m_strLanguage)
@@ -160,7 +160,7 @@ Module Module1
                 blnUpdate = True
                 ' The write date of updates_avail.txt serves as the last-check stamp. A missing
                 ' file gives a 1601 date, so the check runs.
-                Dim dateUpdate As Date = File.GetLastWriteTimeUtc(m_strCESBaseDirectory + "\Exes\updates_avail.txt")
+                Dim dateUpdate As Date = File.GetLastWriteTime(m_strCESBaseDirectory + "\Exes\updates_avail.txt")
                 'make sure update check is only done once a day
                 If dateUpdate.ToShortDateString <> Date.Today.ToShortDateString Then
 
@@ -415,12 +415,14 @@ Module Module1
                 Application.DoEvents()
                 ' A new controller is created for each poll because ServiceController caches
                 ' Status until refreshed.
+                serviceInstance.Close()
                 serviceInstance = New ServiceController(p_strServiceName)
                 ' Polls once a second for up to 59 seconds; setting the counter to 60 ends the
                 ' loop early. DoEvents keeps the splash painted.
                 For intCheckCount = 1 To 59
                     System.Threading.Thread.Sleep(1000)
                     Application.DoEvents()
+                    serviceInstance.Close()
                     serviceInstance = New ServiceController(p_strServiceName)
                     If serviceInstance.Status = ServiceControllerStatus.Running Then
                         intCheckCount = 60

@@ -27,6 +27,12 @@ Public Class ServiceController
             End Using
         End Get
     End Property
+
+    ''' <summary>
+    ''' Nothing to release: Status opens and closes its registry key at each call.
+    ''' </summary>
+    Public Sub Close()
+    End Sub
 End Class
 
 Public Enum ServiceControllerStatus

@@ -1,5 +1,5 @@
 /* Stand-in for the Windows wininet.dll, built as libwininet.so beside AppLaunch.exe: only
-   InternetGetConnectedState, with the types of AppLaunch's Declare (VB Long is 64 bits).
+   InternetGetConnectedState, with the Windows types (DWORD flags and reserved, BOOL result).
    A network interface other than loopback that is up counts as a LAN connection. */
 #include <ifaddrs.h>
 #include <net/if.h>
@@ -8,7 +8,7 @@
 
 #define INTERNET_CONNECTION_LAN 2
 
-int64_t InternetGetConnectedState(int64_t *flags, int64_t reserved)
+int InternetGetConnectedState(uint32_t *flags, uint32_t reserved)
 {
     struct ifaddrs *list, *entry;
 

@@ -46,6 +46,8 @@ Public Class AppLaunchTests
     Public Sub MissingSuiteConfigIsLoggedAndPort8082Used()
         Install("8082")
         File.Delete(Path.Combine(m_strBase, "Config", "DalvevoEnterpriseSuiteConfig.config"))
+        ' With no install key for the port, the messages keep their default texts.
+        Directory.Delete(Path.Combine(m_strBase, "registry", "LocalMachine", "software", "wow6432node", "dalvevo", "install", "8082"), True)
 
         Finish(Start())
 
